@@ -22,7 +22,6 @@ Public Class frmInit
         Integer.TryParse(Port, i)
 
         If 1 <= i And i <= 65535 Then
-            SetReg(RegKey, RegPort, Port)
         Else
             MsgBox("ポート番号の範囲が正しくありません。", , "pdmClientInit")
             Exit Sub

@@ -38,7 +38,7 @@ Module RegAccess7
         Try
             Sv = Space$(255)
             idx = GetPrivateProfileString(ApName, KeyName, Defaults, Sv, Len(Sv), Filename)
-            GetIni = Left$(Sv, InStr(Sv, Chr$(0)) - 1)
+            GetIni = Left$(Sv, InStr(Sv, Chr(0)) - 1)
         Catch ex As Exception
         End Try
 
