@@ -12,7 +12,8 @@ gcc -shared -fPIC -O2 -Wall -o "$BIN/libpdmwin.so" stubs/pdmwin/pdmwin.c
 
 PROGRAMS="002_pdmSub2/src/pdmSub2.vbproj
 004_pdmClientEndRequest/src/pdmClientEndRequest.vbproj
-005_pdmClientInit/src/pdmClientInit.vbproj"
+005_pdmClientInit/src/pdmClientInit.vbproj
+006_pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj"
 for proj in $PROGRAMS; do
   dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
 done

@@ -30,6 +30,19 @@ Public Module TestEnv
         Registry.CurrentUser.DeleteSubKeyTree(SettingKey, False)
     End Sub
 
+    Public ReadOnly DBFile As String = Path.Combine(CommonData, "PrintDocumentMonitor/pdmDatabase.pdm")
+
+    ''' <summary>A new empty database made from the schema, as setup.sh makes it.</summary>
+    Public Sub ResetDatabase()
+        File.Delete(DBFile)
+        Shell("sqlite3 '" & DBFile & "' < '" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../007_pdm/src/pdmDatabase.sql") & "'")
+    End Sub
+
+    ''' <summary>What sqlite3 prints for the query, rows a line each, columns split by "|".</summary>
+    Public Function Sql(query As String) As String
+        Return Shell("sqlite3 '" & DBFile & "' """ & query.Replace("""", "\""") & """").TrimEnd()
+    End Function
+
     Public Function GetReg(key As String, name As String) As String
         Return pdmSub2.RegAccess7.GetReg(key, name)
     End Function
