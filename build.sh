@@ -13,7 +13,8 @@ gcc -shared -fPIC -O2 -Wall -o "$BIN/libpdmwin.so" stubs/pdmwin/pdmwin.c
 PROGRAMS="002_pdmSub2/src/pdmSub2.vbproj
 004_pdmClientEndRequest/src/pdmClientEndRequest.vbproj
 005_pdmClientInit/src/pdmClientInit.vbproj
-006_pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj"
+006_pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj
+007_pdm/src/pdm.csproj"
 for proj in $PROGRAMS; do
   dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
 done
@@ -24,6 +25,7 @@ for proj in $PROGRAMS; do
   exe=$(sed -n 's:.*<AssemblyName>\(.*\)</AssemblyName>.*:\1:p' "$proj")
   exe=${exe:-$name}
   # Assemblies loaded only by name (the resource reader) go in too.
+  rm -f "$APP/$exe.exe"
   mkbundle --simple -o "$APP/$exe.exe" "$BIN/$exe.exe" "$BIN"/*.dll -L "$BIN" --library "$BIN/libpdmwin.so" \
     --machine-config /etc/mono/4.5/machine.config --config /etc/mono/config >/dev/null
   cp "$BIN/$exe.exe.config" "$APP/"

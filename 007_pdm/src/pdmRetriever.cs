@@ -21,7 +21,7 @@ namespace pdm
         private static System.Threading.Mutex Receivemtx = new System.Threading.Mutex();
 
         [STAThread]
-        public static void main()
+        public static void Main()
         {
             int ProcessID = 0;
             string key;
