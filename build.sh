@@ -15,7 +15,9 @@ PROGRAMS="002_pdmSub2/src/pdmSub2.vbproj
 004_pdmClientEndRequest/src/pdmClientEndRequest.vbproj
 005_pdmClientInit/src/pdmClientInit.vbproj
 006_pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj
-007_pdm/src/pdm.csproj"
+007_pdm/src/pdm.csproj
+008_pdmWatcher/src/pdmWatcher.vbproj
+009_pdmSub1/src/pdmSub1.vbproj"
 for proj in $PROGRAMS; do
   dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
 done

@@ -56,6 +56,7 @@ Public Module TestEnv
         psi.UseShellExecute = False
         psi.WorkingDirectory = AppDir
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("MONO_MANAGED_WATCHER") = "1"
         Return Process.Start(psi)
     End Function
 
@@ -69,6 +70,7 @@ Public Module TestEnv
                 p.Kill()
                 p.WaitForExit()
             Next
+            WaitFor(Function() Not Running(name), 10)
         Next
     End Sub
 

@@ -255,11 +255,3 @@ Module RegAccess7
 
     End Function
 End Module
-Module WatcherData
-    Public Const Above6 As Integer = 6
-    Public OSVersion As Integer
-    Public VirtualPath As String   'パスが入る
-    Public TargetFilePathV As String
-    Public TargetFileNameV As String
-
-End Module
