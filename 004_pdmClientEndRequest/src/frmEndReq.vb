@@ -103,7 +103,7 @@ Public Class frmEndReq
     ''' </summary>
     Public Function ProcessAliveCheck(ByRef myName As String, ByVal ExeLength As Integer, ByRef ProcessID As Integer) As Boolean
         Dim myProcess As System.Diagnostics.Process
-        Dim myProc() As Process = System.Diagnostics.Process.GetProcesses()
+        Dim myProc() As Process = System.Diagnostics.Process.GetProcessesByName(Mid(myName, 1, ExeLength - 4))
         ProcessAliveCheck = False
         For Each myProcess In myProc
             If myProcess.ProcessName = Mid(myName, 1, ExeLength - 4) Then

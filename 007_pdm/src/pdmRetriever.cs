@@ -568,7 +568,7 @@ namespace pdm
         public static bool ProcessAliveCheck(ref string myName, int ExeLength, ref int ProcessID)
         {
             bool Rslt;
-            Process[] allProc = Process.GetProcesses();
+            Process[] allProc = Process.GetProcessesByName(Strings.Mid(myName, 1, ExeLength - 4));
 
             Rslt = false;
             foreach(Process check in allProc)

@@ -605,7 +605,7 @@ Module pdmWatcher
         Dim ps As Process
         Dim prc() As Process
 
-        prc = process.GetProcesses()
+        prc = process.GetProcessesByName(Mid(myName, 1, ExeLength - 4))
 
         ProcessAliveCheck = False
         For Each ps In prc
