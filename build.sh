@@ -10,7 +10,8 @@ mkdir -p "$BIN" "$APP"
 
 gcc -shared -fPIC -O2 -Wall -o "$BIN/libpdmwin.so" stubs/pdmwin/pdmwin.c
 
-PROGRAMS="002_pdmSub2/src/pdmSub2.vbproj
+PROGRAMS="001_pdmConsole/src/pdmConsole.vbproj
+002_pdmSub2/src/pdmSub2.vbproj
 003_pdmSub3/src/pdmSub3.vbproj
 004_pdmClientEndRequest/src/pdmClientEndRequest.vbproj
 005_pdmClientInit/src/pdmClientInit.vbproj

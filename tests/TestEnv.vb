@@ -109,18 +109,15 @@ Public Module TestEnv
         End Using
     End Function
 
-    ''' <summary>Runs the action on this thread, answering each message box it shows with OK; returns their texts.</summary>
-    Public Function MessagesOf(action As Action) As List(Of String)
-        Dim texts As New List(Of String)
-        Dim timer As New Windows.Forms.Timer With {.Interval = 100}
+    ''' <summary>Runs the action on this thread; each form that it opens is handed once to respond.</summary>
+    Public Sub WithDialogs(action As Action, respond As Action(Of Form))
+        Dim before = Application.OpenForms.Cast(Of Form).ToList()
+        Dim timer As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler timer.Tick,
             Sub()
-                For Each f In Application.OpenForms.Cast(Of Form).ToList()
-                    Dim field = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    If field IsNot Nothing Then
-                        texts.Add(CStr(field.GetValue(f)))
-                        f.Close()
-                    End If
+                For Each f In Application.OpenForms.Cast(Of Form).Except(before).ToList()
+                    before.Add(f)
+                    respond(f)
                 Next
             End Sub
         timer.Start()
@@ -129,6 +126,19 @@ Public Module TestEnv
         Finally
             timer.Stop()
         End Try
+    End Sub
+
+    ''' <summary>Runs the action, answering each message box it shows with the answer; returns their texts.</summary>
+    Public Function MessagesOf(action As Action, Optional answer As DialogResult = DialogResult.OK) As List(Of String)
+        Dim texts As New List(Of String)
+        WithDialogs(action,
+            Sub(f)
+                Dim field = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                If field IsNot Nothing Then
+                    texts.Add(CStr(field.GetValue(f)))
+                    f.DialogResult = answer
+                End If
+            End Sub)
         Return texts
     End Function
 End Module
