@@ -130,8 +130,9 @@ Partial Public Class frmConsole
         DispDataS = DispNo
 
         '警告表示数を越えたら一度だけ知らせる
-        If Before <= WarningNo() And AccessInfoTblCount > WarningNo() Then
-            MsgBox("表示データ数が警告表示数(" & WarningNo() & "件)を越えました。", , "pdmConsole")
+        Dim Limit As Integer = WarningNo()
+        If Before <= Limit And AccessInfoTblCount > Limit Then
+            MsgBox("表示データ数が警告表示数(" & Limit & "件)を越えました。", , "pdmConsole")
         End If
     End Sub
 
