@@ -65,13 +65,13 @@ Public Class SenderTests
         Assert.NotEqual("", GetReg(UserKey, "ErrTime"))
 
         StartServer()
-        Send(Record("b.txt"))
+        Send(Record("""b"".txt"))
         Assert.Equal(2, File.ReadAllLines(WorkFile).Length)
         Assert.Equal("", Documents())
 
         SetReg(UserKey, "ErrTime", Now.AddMinutes(-2).ToString)
         Send(Record("c.txt"))
-        Assert.Equal("a.txt" & vbLf & "b.txt" & vbLf & "c.txt", Documents())
+        Assert.Equal("""b"".txt" & vbLf & "a.txt" & vbLf & "c.txt", Documents())
         Assert.False(File.Exists(WorkFile))
         Assert.Equal("Online", GetReg(ClientKey, "Mode"))
         Assert.Equal("0", GetReg(UserKey, "ErrFlag"))

@@ -299,6 +299,8 @@ Module pdmSub3
 
                 MyReader.TextFieldType = FileIO.FieldType.Delimited
                 MyReader.SetDelimiters(vbTab)
+                ' The lines are written unquoted, so a quote in a field is part of its text.
+                MyReader.HasFieldsEnclosedInQuotes = False
 
                 '末尾まで繰り返す
 
@@ -468,6 +470,8 @@ Module pdmSub3
                     resSize = ns.Read(resBytes, 0, resBytes.Length)
                     ' Dataがなかったら切断されたと判断する
                     If resSize = 0 Then
+                        ns.Close()
+                        tcp.Close()
                         Return False
                     End If
 
