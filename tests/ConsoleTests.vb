@@ -129,6 +129,10 @@ Public Class ConsoleTests
 
         Assign(Console.ButtonUserAssign, 3, "総務部")
         Assert.Equal({"ユーザ別印刷一覧" & vbCrLf & "該当データ数=3"}, Show(1))
+
+        Sql("DELETE FROM SectionInfo")
+        Assign(Console.ButtonUserAssign, 1, "tanaka")
+        Assert.Equal({"ユーザ別印刷一覧" & vbCrLf & "該当データ数=2"}, Show(1))
     End Sub
 
     <Fact>
@@ -139,16 +143,18 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
-    Public Sub Text_export_writes_the_header_and_the_rows()
+    Public Sub Text_export_writes_the_header_and_the_rows_over_the_chosen_file()
         Dim file = Path.Combine(Path.GetTempPath(), "pdm-export.txt")
-        IO.File.Delete(file)
+        IO.File.WriteAllText(file, "前回の出力" & vbCrLf)
         Show(0)
-        WithDialogs(Sub() Console.CSV出力VToolStripMenuItem.PerformClick(),
+        Dim replace = MessagesOf(Sub() WithDialogs(Sub() Console.CSV出力VToolStripMenuItem.PerformClick(),
             Sub(f)
+                If f.AcceptButton Is Nothing Then Exit Sub
                 Dim names = Console.SFD.GetType().BaseType.GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance)
                 DirectCast(names.GetValue(Console.SFD), ComboBox).Text = file
                 f.AcceptButton.PerformClick()
-            End Sub)
+            End Sub), DialogResult.Yes)
+        Assert.Single(replace)
         Dim lines = IO.File.ReadAllLines(file)
         Assert.Equal("印刷一覧", lines(0))
         Assert.Equal("　　集計期間：" & Now.Year & "年" & Now.Month & "月　～　" & Now.Year & "年" & Now.Month & "月", lines(2))

@@ -187,11 +187,10 @@ Partial Public Class frmConsole
 
                     Loop
                     ' This message shows only when every line was processed. An exception jumps
-                    ' past it to the empty Catch, so rows already updated stay changed and no
-                    ' message appears.
+                    ' past it to the Catch, which tells the user; rows already updated stay changed.
                     MsgBox("登録しました。", , "pdmConsole")
                 Catch ex As Exception
-
+                    MsgBox("登録中にエラーが発生しました。" & vbCrLf & ex.Message, , "pdmConsole")
                 End Try
                 ' This is reached after success or a caught exception alike, so the connection is
                 ' closed either way. The file is closed after it.
@@ -281,7 +280,7 @@ Partial Public Class frmConsole
                     Loop
                     MsgBox("登録しました。", , "pdmConsole")
                 Catch ex As Exception
-
+                    MsgBox("登録中にエラーが発生しました。" & vbCrLf & ex.Message, , "pdmConsole")
                 End Try
                 If DBFunctionPdmR.DBClose(DBFunctionPdmR.cn1, "895") = False Then
                     End
@@ -365,9 +364,7 @@ Partial Public Class frmConsole
                     End If
                     If K > 0 Then
                         For I = 1 To K
-                            ' Nothing is queried while SectionInfoCnt is 0, even for kind 1, which
-                            ' does not filter by section.
-                            If SectionInfoCnt > 0 Then
+                            If UserInfoCnt > 0 Then
                                 For J = 1 To UserInfoCnt
                                     f = False
                                     If UserAssignKind >= 2 Then
@@ -412,8 +409,7 @@ Partial Public Class frmConsole
                     AccessInfoTblCount = 0
                     SelectSection = ""
                     ' The section rules match the user tab, using MachineAssignKind,
-                    ' MSectionInfotbl and MachineInfoTbl. Here the inner loop needs MachineInfoCnt
-                    ' > 0 instead of a section count.
+                    ' MSectionInfotbl and MachineInfoTbl.
                     K = 1
                     If MachineAssignKind = 3 Then
                         K = MSectionInfoCnt

@@ -477,8 +477,8 @@ Partial Public Class frmConsole
 
         Try
             FileCount = FreeFile()
-            ' Append mode: choosing an existing file adds to its end instead of replacing it.
-            FileOpen(FileCount, FilePath, OpenMode.Append, OpenAccess.Default)  ''ファイルオープン
+            ' Output mode: choosing an existing file (and confirming the overwrite) replaces it.
+            FileOpen(FileCount, FilePath, OpenMode.Output, OpenAccess.Default)  ''ファイルオープン
             ' PrintLine adds a line break after PrintData, which itself has none after the last
             ' row.
             PrintLine(FileCount, PrintData)                                     ''レコード書込み
