@@ -22,7 +22,7 @@ Public Class CleanUpTests
     Public Sub At_the_set_hour_it_deletes_the_rows_older_than_the_months_kept_and_compacts()
         SetReg(ServerKey, "RegTimerDay", "0")
         SetReg(ServerKey, "RegTimerTime", CStr(Now.Hour))
-        Dim p = Start("pdmOldDataCleanUp")
+        Dim p = Start("pdmOldDataCleanUp", DayFirst)
         Assert.True(WaitFor(Function() Sql("SELECT DocumentName FROM AccessInfo") = "kept" AndAlso GetReg(ServerKey, "CleanUpworking") = "0", 30))
         Assert.False(IO.File.Exists(DBFile.Replace("pdmDatabase", "Compact_pdmDatabase")))
         Assert.False(p.HasExited)

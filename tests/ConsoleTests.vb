@@ -71,7 +71,13 @@ Public Class ConsoleTests
     <Fact>
     Public Sub The_list_shows_exactly_the_months_rows_sorted_as_asked_and_counts_them()
         Dim day = ThisMonth.AddDays(3).ToString("yyyy/MM/dd")
-        Assert.Equal({"印刷一覧" & vbCrLf & "該当データ数=3"}, Show(0))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal({"印刷一覧" & vbCrLf & "該当データ数=3"}, Show(0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal(ThisMonth.ToString("yyyy/MM/dd HH:mm:ss") & "|suzuki|PC2|Printer1|first.txt|2" & vbLf &
                      day & " 09:00:00|tanaka|PC1|Printer1|報告書.docx|2" & vbLf &
                      day & " 10:00:00|tanaka|PC1|Printer1||2", Rows(Console.dgvIchiran))

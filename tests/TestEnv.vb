@@ -51,9 +51,13 @@ Public Module TestEnv
         pdmSub2.RegAccess7.SetReg(key, name, data)
     End Sub
 
-    Public Function Start(name As String) As Process
+    ''' <summary>A locale whose dates read day first.</summary>
+    Public Const DayFirst As String = "en_GB.UTF-8"
+
+    Public Function Start(name As String, Optional lang As String = Nothing) As Process
         Dim psi As New ProcessStartInfo(Path.Combine(AppDir, name & ".exe"))
         psi.UseShellExecute = False
+        If lang IsNot Nothing Then psi.EnvironmentVariables("LANG") = lang
         psi.WorkingDirectory = AppDir
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("MONO_MANAGED_WATCHER") = "1"

@@ -62,9 +62,9 @@ Partial Public Class frmConsole
         Dim ToDate As Date = New Date(DispToY, DispToM, 1).AddMonths(1)
 
         If DispIndex = 13 Then
-            SQLSet = "dbDateTime < #" & Format(ToDate, "") & "# "
+            SQLSet = "dbDateTime < #" & ToDate.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# "
         Else
-            SQLSet = "dbDateTime >= #" & Format(New Date(DispFromY, DispFromM, 1), "") & "# AND dbDateTime < #" & Format(ToDate, "") & "# "
+            SQLSet = "dbDateTime >= #" & New Date(DispFromY, DispFromM, 1).ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND dbDateTime < #" & ToDate.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# "
         End If
     End Sub
 

@@ -49,7 +49,7 @@ Module pdmOldDataCleanUP
             End If
 
             wkdateTime = Now.AddMonths(-TimerMonth)
-            aiddWhere = "dbDateTime < #" + Format(wkdateTime, "") + "#"
+            aiddWhere = "dbDateTime < #" + wkdateTime.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) + "#"
             If TimerDay = 0 Or TimerDay = Now.DayOfWeek + 1 Then
                 If Now.Hour = TimerTime Then
                     If TimerProcStart = False Then
@@ -62,20 +62,24 @@ Module pdmOldDataCleanUP
                             SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "1")
 
                             If Not DBFunctionPdmR.DBOpen(cnX, DBName, DBPath, "1") Then
+                                SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                 End
                             End If
                             If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, dbrecs, "2") Then
+                                SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                 End
                             End If
                             cmdX.Dispose()
                             cmdX = Nothing
                             If dbrecs > 0 Then
                                 If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, "3") Then
+                                    SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                     End
                                 End If
                                 cmdX.Dispose()
                                 cmdX = Nothing
                                 If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, dbrecs, "4") Then
+                                    SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                     End
                                 End If
                                 cmdX.Dispose()
@@ -83,6 +87,7 @@ Module pdmOldDataCleanUP
                                 If dbrecs > 0 Then
                                     For i = 1 To dbrecs
                                         If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, "5") Then
+                                            SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                             End
                                         End If
                                         cmdX.Dispose()
@@ -91,6 +96,7 @@ Module pdmOldDataCleanUP
                                 End If
                             End If
                             If Not DBFunctionPdmR.DBClose(cnX, "6") Then
+                                SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                 End
                             End If
                             CompactDB("6")

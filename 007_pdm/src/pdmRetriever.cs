@@ -456,7 +456,7 @@ namespace pdm
             string DateString = LogFmt.wYear + "/" + LogFmt.wMonth + "/" + LogFmt.wDay + " " + LogFmt.wHour + ":" + LogFmt.wMinute + ":" + LogFmt.wSecond;
             DateTime dt = DateTime.Parse(DateString);
             Value = Value + "'" + Strings.Format(dt, "") + "', ";
-            checkString = "dbDateTime = #" + Strings.Format(dt, "") + "#";
+            checkString = "dbDateTime = #" + dt.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "#";
 
             if (String.Compare(LogFmt.DocumentName, "", false) != 0)
             {

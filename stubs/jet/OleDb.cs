@@ -1,9 +1,10 @@
 // Stand-in for System.Data.OleDb with the Jet provider over an Access file: the classes and
 // members that the programs call, handing the work on to SQLite (Mono.Data.Sqlite). The
 // database file named by "Data Source=" is an SQLite file made from 007_pdm/src/pdmDatabase.sql.
-// Jet's SQL is taken as the programs write it: #...# date literals (current culture), and dates
-// written as text into a DATETIME column are stored as "yyyy-MM-dd HH:mm:ss", so that they
-// compare and sort by time; reading a DATETIME column gives a DateTime.
+// Jet's SQL is taken as the programs write it: #...# date literals (read as Jet reads them,
+// month first whatever the locale), and dates written as text into a DATETIME column (current
+// culture) are stored as "yyyy-MM-dd HH:mm:ss", so that they compare and sort by time; reading a
+// DATETIME column gives a DateTime.
 using System.Collections.Generic;
 using System.Globalization;
 using System.Text;
@@ -155,7 +156,7 @@ namespace System.Data.OleDb
         {
             var parts = Split(sql);
             for (var i = 0; i < parts.Count; i += 2)
-                parts[i] = Regex.Replace(parts[i], "#([^#]*)#", m => "'" + Date(m.Groups[1].Value) + "'");
+                parts[i] = Regex.Replace(parts[i], "#([^#]*)#", m => "'" + Date(m.Groups[1].Value, CultureInfo.InvariantCulture) + "'");
             var insert = Regex.Match(parts[0], @"^\s*INSERT\s+INTO\s+(\w+)\s*\(([^)]*)\)\s*VALUES\s*\(", RegexOptions.IgnoreCase);
             if (insert.Success)
             {
@@ -168,15 +169,15 @@ namespace System.Data.OleDb
                     if (i % 2 == 0)
                         column += (i == 0 ? parts[0].Substring(insert.Length) : parts[i]).Split(',').Length - 1;
                     else if (column < columns.Length && dates.Contains(columns[column].Trim().ToUpperInvariant()))
-                        parts[i] = "'" + Date(parts[i].Substring(1, parts[i].Length - 2).Replace("''", "'")) + "'";
+                        parts[i] = "'" + Date(parts[i].Substring(1, parts[i].Length - 2).Replace("''", "'"), CultureInfo.CurrentCulture) + "'";
                 }
             }
             return string.Concat(parts);
         }
 
-        private static string Date(string text)
+        private static string Date(string text, CultureInfo culture)
         {
-            return DateTime.Parse(text, CultureInfo.CurrentCulture).ToString(Iso, CultureInfo.InvariantCulture);
+            return DateTime.Parse(text, culture).ToString(Iso, CultureInfo.InvariantCulture);
         }
 
         /// <summary>The SQL cut into text outside quotes (even places) and quoted literals (odd places).</summary>

@@ -24,11 +24,11 @@ namespace pdmRetrieverTests
         /// <summary>Each test listens on a port of its own: a port that a server closed stays taken for a while.</summary>
         private static int port = 49420;
 
-        private static Process StartServer()
+        private static Process StartServer(string lang = null)
         {
             port++;
             SetReg(ServerKey, "PortNo", port.ToString());
-            return Start("pdmRetriever");
+            return Start("pdmRetriever", lang);
         }
 
         internal static string Send(string record)
@@ -62,7 +62,7 @@ namespace pdmRetrieverTests
         [Fact]
         public void Stores_each_record_once_with_its_names_then_ends_on_request()
         {
-            var server = StartServer();
+            var server = StartServer(DayFirst);
             Assert.Equal("OK", Send(Record("user1")));
             Assert.Equal("OK", Send(Record("user1")));
             Assert.Equal("OK", Send(Record("o'neil", "PC2", "Printer2", "report.xls", "06")));
