@@ -780,10 +780,8 @@ ExitError:
             FileClose(TempFile2Write)
             FileClose(FileNum)
             CloseFlg = True
-            ' The temp file is deleted only after the copy back succeeds.
-            System.IO.File.Delete(FilePath)
-            System.IO.File.Copy(Dvn, FilePath, True)
-            System.IO.File.Delete(Dvn)
+            ' The temp file takes the log's place in one step, so a failure leaves the log whole.
+            System.IO.File.Replace(Dvn, FilePath, Nothing)
 
         Catch ex As Exception
             If CloseFlg = False Then
