@@ -10,15 +10,15 @@ mkdir -p "$BIN" "$APP"
 
 gcc -shared -fPIC -O2 -Wall -o "$BIN/libpdmwin.so" stubs/pdmwin/pdmwin.c
 
-PROGRAMS="001_pdmConsole/src/pdmConsole.vbproj
-002_pdmSub2/src/pdmSub2.vbproj
-003_pdmSub3/src/pdmSub3.vbproj
-004_pdmClientEndRequest/src/pdmClientEndRequest.vbproj
-005_pdmClientInit/src/pdmClientInit.vbproj
-006_pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj
-007_pdm/src/pdm.csproj
-008_pdmWatcher/src/pdmWatcher.vbproj
-009_pdmSub1/src/pdmSub1.vbproj"
+PROGRAMS="pdmConsole/src/pdmConsole.vbproj
+pdmSub2/src/pdmSub2.vbproj
+pdmSub3/src/pdmSub3.vbproj
+pdmClientEndRequest/src/pdmClientEndRequest.vbproj
+pdmClientInit/src/pdmClientInit.vbproj
+pdmOldDataCleanUp/src/pdmOldDataCleanUp.vbproj
+pdm/src/pdm.csproj
+pdmWatcher/src/pdmWatcher.vbproj
+pdmSub1/src/pdmSub1.vbproj"
 for proj in $PROGRAMS; do
   dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
 done

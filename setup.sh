@@ -11,9 +11,9 @@ for f in "$REG/Client.sreg" "$REG/Client/${SUDO_USER:-$(whoami)}.sreg" "$REG/Ser
   [ -e "$f" ] || touch "$f"
 done
 DB="$COMMON/PrintDocumentMonitor/pdmDatabase.pdm"
-[ -e "$DB" ] || sqlite3 "$DB" < 007_pdm/src/pdmDatabase.sql
+[ -e "$DB" ] || sqlite3 "$DB" < pdm/src/pdmDatabase.sql
 HELP="$COMMON/PrintDocumentMonitor/Help"
-mkdir -p "$HELP" && cp 001_pdmConsole/Help/pdmHelp.html "$HELP/"
+mkdir -p "$HELP" && cp pdmConsole/Help/pdmHelp.html "$HELP/"
 # The printer: CUPS with the cups-pdf queue (PDFs in $HOME/PDF) as the default.
 pgrep -x cupsd >/dev/null || cupsd
 for _ in $(seq 50); do lpstat -r >/dev/null 2>&1 && break; sleep 0.2; done

@@ -35,7 +35,7 @@ Public Module TestEnv
     ''' <summary>A new empty database made from the schema, as setup.sh makes it.</summary>
     Public Sub ResetDatabase()
         File.Delete(DBFile)
-        Shell("sqlite3 '" & DBFile & "' < '" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../007_pdm/src/pdmDatabase.sql") & "'")
+        Shell("sqlite3 '" & DBFile & "' < '" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../pdm/src/pdmDatabase.sql") & "'")
     End Sub
 
     ''' <summary>What sqlite3 prints for the query, rows a line each, columns split by "|".</summary>

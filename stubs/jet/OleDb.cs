@@ -1,6 +1,6 @@
 // Stand-in for System.Data.OleDb with the Jet provider over an Access file: the classes and
 // members that the programs call, handing the work on to SQLite (Mono.Data.Sqlite). The
-// database file named by "Data Source=" is an SQLite file made from 007_pdm/src/pdmDatabase.sql.
+// database file named by "Data Source=" is an SQLite file made from pdm/src/pdmDatabase.sql.
 // Jet's SQL is taken as the programs write it: #...# date literals (read as Jet reads them,
 // month first whatever the locale), and dates written as text into a DATETIME column (current
 // culture) are stored as "yyyy-MM-dd HH:mm:ss", so that they compare and sort by time; reading a
