@@ -6,10 +6,10 @@ namespace pdm
     internal static partial class pdmRetriever
     {
         //
-        // Fork が真なら Dvn を起動し、偽なら名前で見つけたプロセスを止める。
+        // Fork が真なら ExePath を起動し、偽なら名前で見つけたプロセスを止める。
         // 既にその状態なら何もしない。その後、状態を 100 ms 毎に 10 回まで確かめる
         //
-        private static void ProcessFork(bool Fork, string Dvn, string ExeName)
+        private static void ProcessFork(bool Fork, string ExePath, string ExeName)
         {
             int ProcessID = 0;
             if (ProcessAliveCheck(ref ExeName, ExeName.Length, ref ProcessID) == Fork)
@@ -18,7 +18,7 @@ namespace pdm
             }
             if (Fork)
             {
-                Process.Start(Dvn);
+                Process.Start(ExePath);
             }
             else
             {

@@ -143,7 +143,7 @@ namespace pdm
 
         private static void Receive()
         {
-            bool Exitcode = false;
+            bool Disconnected = false;
             UTF8Encoding enc = new UTF8Encoding();
             MemoryStream ms;
 
@@ -172,7 +172,7 @@ namespace pdm
                     //Readが0を返した時はクライアントが切断したと判断
                     if ((resSize == 0))
                     {
-                        Exitcode = true;
+                        Disconnected = true;
                         break;
                     }
                     //受信したデータを蓄積する
@@ -180,7 +180,7 @@ namespace pdm
                     //まだ受信していないデータがあるかを調べる
                 } while (ns.DataAvailable);
                 //受信したデータを文字列に変換
-                if (!Exitcode)
+                if (!Disconnected)
                 {
                     string resMsg = enc.GetString(ms.ToArray());
                     string Rcode = "OK";

@@ -23,11 +23,11 @@ Module ConsoleData
     Public DispToYFp(5) As Integer
     Public DispToMFp(5) As Integer
     'タブ毎の表示件数
-    Public DispCpuntI As Integer
-    Public DispCpuntU As Integer
-    Public DispCpuntM As Integer
-    Public DispCpuntF As Integer
-    Public DispCpuntO As Integer
+    Public DispCountI As Integer
+    Public DispCountU As Integer
+    Public DispCountM As Integer
+    Public DispCountF As Integer
+    Public DispCountO As Integer
 
     Public PrintData As String                      '印刷・出力データ
     Public SelectSection As String                  '表示行の部署名

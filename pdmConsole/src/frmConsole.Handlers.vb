@@ -341,7 +341,7 @@ Partial Public Class frmConsole
                 IUSort = chkIUS.Checked
                 SelectSection = ""
                 DataEdit(SQLSet, SQLStrs, IchiranDisp)
-                DispCpuntI = AccessInfoTblCount
+                DispCountI = AccessInfoTblCount
                 ' "#,###,##0" groups thousands and prints zero as "0", so 1234567 shows as
                 ' "1,234,567".
                 MsgBox("印刷一覧" & vbCrLf & "該当データ数=" & Format(AccessInfoTblCount, "#,###,##0"), , "pdmConsole")
@@ -395,7 +395,7 @@ Partial Public Class frmConsole
                         Next
                     End If
 
-                    DispCpuntU = AccessInfoTblCount
+                    DispCountU = AccessInfoTblCount
                     MsgBox("ユーザ別印刷一覧" & vbCrLf & "該当データ数=" & Format(AccessInfoTblCount, "#,###,##0"), , "pdmConsole")
                 End If
             Case 2
@@ -443,7 +443,7 @@ Partial Public Class frmConsole
                             End If
                         Next
                     End If
-                    DispCpuntM = AccessInfoTblCount
+                    DispCountM = AccessInfoTblCount
                     MsgBox("マシン別印刷一覧" & vbCrLf & "該当データ数=" & Format(AccessInfoTblCount, "#,###,##0"), , "pdmConsole")
                 End If
             Case 3
@@ -462,7 +462,7 @@ Partial Public Class frmConsole
                     IUSort = chkFUS.Checked
                     SelectSection = ""
                     DataEdit(SQLSet, SQLStrs, Fdisp)
-                    DispCpuntF = AccessInfoTblCount
+                    DispCountF = AccessInfoTblCount
                     MsgBox("ファイル名指定" & vbCrLf & "該当データ数=" & Format(AccessInfoTblCount, "#,###,##0"), , "pdmConsole")
                 End If
             Case 4
@@ -475,7 +475,7 @@ Partial Public Class frmConsole
                 IUSort = chkOUS.Checked
                 SelectSection = ""
                 DataEdit(SQLSet, SQLStrs, Odisp)
-                DispCpuntO = AccessInfoTblCount
+                DispCountO = AccessInfoTblCount
                 MsgBox("その他" & vbCrLf & "該当データ数=" & Format(AccessInfoTblCount, "#,###,##0"), , "pdmConsole")
         End Select
     End Sub

@@ -183,7 +183,7 @@ Partial Public Class frmConsole
                 Exit Sub
             Case 1
                 DataGrid = dgvIchiran
-                J = DispCpuntI
+                J = DispCountI
                 ' Grid rows are 0-based, hence I - 1. The count J must not exceed the grid's row
                 ' count. Each of these cells must hold a value, because ToString on a cell with no
                 ' value throws.
@@ -204,7 +204,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 2
                 DataGrid = dgvUser
-                J = DispCpuntU
+                J = DispCountU
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & MidB(DataGrid.Rows(I - 1).Cells(0).Value.ToString.PadRight(20, " "c), 1, 20) & Sw  '作業番号
@@ -218,7 +218,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 3
                 DataGrid = dgvMachine
-                J = DispCpuntM
+                J = DispCountM
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & MidB(DataGrid.Rows(I - 1).Cells(0).Value.ToString.PadRight(20, " "c), 1, 20) & Sw  '作業番号
@@ -232,7 +232,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 4
                 DataGrid = dgvFile
-                J = DispCpuntF
+                J = DispCountF
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & MidB(DataGrid.Rows(I - 1).Cells(0).Value.ToString.PadRight(20, " "c), 1, 20) & Sw  '作業番号
@@ -246,7 +246,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 5
                 DataGrid = dgvOther
-                J = DispCpuntO
+                J = DispCountO
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & MidB(DataGrid.Rows(I - 1).Cells(0).Value.ToString.PadRight(20, " "c), 1, 20) & Sw  '作業番号
@@ -513,7 +513,7 @@ Partial Public Class frmConsole
                 Exit Sub
             Case 1
                 DataGrid = dgvIchiran
-                J = DispCpuntI
+                J = DispCountI
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & DataGrid.Rows(I - 1).Cells(0).Value.ToString & Sw  '作業番号
@@ -527,7 +527,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 2
                 DataGrid = dgvUser
-                J = DispCpuntU
+                J = DispCountU
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & DataGrid.Rows(I - 1).Cells(0).Value.ToString & Sw  '作業番号
@@ -541,7 +541,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 3
                 DataGrid = dgvMachine
-                J = DispCpuntM
+                J = DispCountM
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & DataGrid.Rows(I - 1).Cells(0).Value.ToString & Sw  '作業番号
@@ -555,7 +555,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 4
                 DataGrid = dgvFile
-                J = DispCpuntF
+                J = DispCountF
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & DataGrid.Rows(I - 1).Cells(0).Value.ToString & Sw  '作業番号
@@ -569,7 +569,7 @@ Partial Public Class frmConsole
                 DataGrid = Nothing
             Case 5
                 DataGrid = dgvOther
-                J = DispCpuntO
+                J = DispCountO
                 For I = 1 To J Step 1
                     ''条件：データ件数
                     PrintData = PrintData & DataGrid.Rows(I - 1).Cells(0).Value.ToString & Sw  '作業番号

@@ -15,7 +15,7 @@ Module pdmOldDataCleanUP
         DBFullPath = DBPath + "\" + "pdmDatabase" + ".pdm"
         DBName = "pdmDatabase"
 
-        Dim aiddWhere As String
+        Dim DeleteWhere As String
         Dim TimerProcStart As Boolean = False
         Dim i As Integer
         Dim dbrecs As Integer
@@ -49,7 +49,7 @@ Module pdmOldDataCleanUP
             End If
 
             wkdateTime = Now.AddMonths(-TimerMonth)
-            aiddWhere = "dbDateTime < #" + wkdateTime.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) + "#"
+            DeleteWhere = "dbDateTime < #" + wkdateTime.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) + "#"
             If TimerDay = 0 Or TimerDay = Now.DayOfWeek + 1 Then
                 If Now.Hour = TimerTime Then
                     If TimerProcStart = False Then
@@ -65,20 +65,20 @@ Module pdmOldDataCleanUP
                                 SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                 End
                             End If
-                            If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, dbrecs, "2") Then
+                            If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", DeleteWhere, dbrecs, "2") Then
                                 SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                 End
                             End If
                             cmdX.Dispose()
                             cmdX = Nothing
                             If dbrecs > 0 Then
-                                If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, "3") Then
+                                If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", DeleteWhere, "3") Then
                                     SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                     End
                                 End If
                                 cmdX.Dispose()
                                 cmdX = Nothing
-                                If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, dbrecs, "4") Then
+                                If Not DBFunctionPdmR.RecordCountGet(cnX, cmdX, drX, DBPath, "AccessInfo", DeleteWhere, dbrecs, "4") Then
                                     SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                     End
                                 End If
@@ -86,7 +86,7 @@ Module pdmOldDataCleanUP
                                 cmdX = Nothing
                                 If dbrecs > 0 Then
                                     For i = 1 To dbrecs
-                                        If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", aiddWhere, "5") Then
+                                        If Not DBFunctionPdmR.RecordDelete(cnX, cmdX, drX, DBPath, "AccessInfo", DeleteWhere, "5") Then
                                             SetReg("Software\PrintDocumentMonitor\Server", "CleanUpworking", "0")
                                             End
                                         End If

@@ -6,7 +6,7 @@ Module pdmSub2
     ''' Name of this program's own stop flag. It is reset to "0" before exiting so the next start is
     ''' not stopped at once.
     ''' </summary>
-    Dim EndRequestStab As String = "EndRequestSub2"
+    Dim EndRequestSub2 As String = "EndRequestSub2"
     ''' <summary>
     ''' Watchdog loop: check the watcher, wait KickLoop checks, record the event, then restart the
     ''' watcher.
@@ -50,12 +50,12 @@ Module pdmSub2
 StartPoint: ' ----------------------------------------   Loop Point
 
         '終了要求レジストリのチェック
-        RegWk = RegAccess7.GetReg(RegKey, EndRequestStab)
+        RegWk = RegAccess7.GetReg(RegKey, EndRequestSub2)
         If RegWk = "1" Then
-            RegAccess7.SetReg(RegKey, EndRequestStab, "0")
+            RegAccess7.SetReg(RegKey, EndRequestSub2, "0")
             End '自身を終了する
         ElseIf RegWk = "" Then  'First Time
-            RegAccess7.SetReg(RegKey, EndRequestStab, "0")
+            RegAccess7.SetReg(RegKey, EndRequestSub2, "0")
         End If
 
         If DSEndFlag = True Then
@@ -72,7 +72,7 @@ StartPoint: ' ----------------------------------------   Loop Point
                     ProceedFlag = True
                     ' Rechecked after logging, because a stop request may have arrived while
                     ' pdmSub3 ran.
-                    If RegAccess7.GetReg(RegKey, EndRequestStab) = "1" Then
+                    If RegAccess7.GetReg(RegKey, EndRequestSub2) = "1" Then
                         ProceedFlag = False
                     ElseIf RegAccess7.GetReg(RegKey, EndRequest) = "1" Then
                         ProceedFlag = False
@@ -129,7 +129,7 @@ StartPoint: ' ----------------------------------------   Loop Point
     Public Sub InspectLog(ByVal LogData As LogFmt_STR)
 
         ProceedFlag = True
-        If RegAccess7.GetReg(RegKey, EndRequestStab) = "1" Then
+        If RegAccess7.GetReg(RegKey, EndRequestSub2) = "1" Then
             ProceedFlag = False
         ElseIf RegAccess7.GetReg(RegKey, EndRequest) = "1" Then
             ProceedFlag = False
@@ -199,16 +199,16 @@ StartPoint: ' ----------------------------------------   Loop Point
         Next
     End Function
     ''' <summary>
-    ''' Fork True starts Dvn, and False kills the process found by name. Returns at once if the
+    ''' Fork True starts ExePath, and False kills the process found by name. Returns at once if the
     ''' process is already in the wanted state.
     ''' </summary>
-    Sub ProcessFork(ByVal Fork As Boolean, ByVal Dvn As String, ByVal ExeName As String)
+    Sub ProcessFork(ByVal Fork As Boolean, ByVal ExePath As String, ByVal ExeName As String)
         Dim ProcessID As Integer
         If ProcessAliveCheck(ExeName, ExeName.Length, ProcessID) = Fork Then
             Exit Sub
         End If
         If Fork Then
-            Dim ps As Process = Process.Start(Dvn)
+            Dim ps As Process = Process.Start(ExePath)
         Else 'Kill
             ' An error while killing jumps straight to polling.
             On Error GoTo GoOut

@@ -429,7 +429,7 @@ Module pdmSub3
 
         Try
             ' The request has the same 19 fields, tab-separated, with no trailing line break.
-            Dim Reqest As String = SendArray(i).JobId & vbTab & SendArray(i).wYear & vbTab & SendArray(i).wMonth & vbTab & SendArray(i).wDay & vbTab & SendArray(i).wHour & vbTab & SendArray(i).wMinute & vbTab & SendArray(i).wSecond & vbTab & SendArray(i).wMilliSecond & vbTab & SendArray(i).PrinterName & vbTab & SendArray(i).MachineName & vbTab & SendArray(i).UserName & vbTab & SendArray(i).DocumentName & vbTab & SendArray(i).TotalPage & vbTab & SendArray(i).PagePrinted & vbTab & SendArray(i).Copies & vbTab & SendArray(i).DocumentBytes & vbTab & SendArray(i).TotalBytes & vbTab & SendArray(i).SheetOfPaper & vbTab & SendArray(i).SideOfPaper
+            Dim Request As String = SendArray(i).JobId & vbTab & SendArray(i).wYear & vbTab & SendArray(i).wMonth & vbTab & SendArray(i).wDay & vbTab & SendArray(i).wHour & vbTab & SendArray(i).wMinute & vbTab & SendArray(i).wSecond & vbTab & SendArray(i).wMilliSecond & vbTab & SendArray(i).PrinterName & vbTab & SendArray(i).MachineName & vbTab & SendArray(i).UserName & vbTab & SendArray(i).DocumentName & vbTab & SendArray(i).TotalPage & vbTab & SendArray(i).PagePrinted & vbTab & SendArray(i).Copies & vbTab & SendArray(i).DocumentBytes & vbTab & SendArray(i).TotalBytes & vbTab & SendArray(i).SheetOfPaper & vbTab & SendArray(i).SideOfPaper
 
             YMD = SendArray(i).wYear & SendArray(i).wMonth & SendArray(i).wDay
             HMS = SendArray(i).wHour & SendArray(i).wMinute & SendArray(i).wSecond
@@ -450,7 +450,7 @@ Module pdmSub3
                 ' 文字列をByte型配列に変換 UTF-8方式
 
                 Dim enc As System.Text.Encoding = System.Text.Encoding.UTF8
-                Dim sendBytes As Byte() = enc.GetBytes(Reqest)
+                Dim sendBytes As Byte() = enc.GetBytes(Request)
 
 
                 ' NetworkStream.Write() でサーバーに送信する

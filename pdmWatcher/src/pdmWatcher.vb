@@ -620,7 +620,7 @@ Module pdmWatcher
     ''' Fork True starts the program if it is not running, and False kills it if it is. Either way
     ''' the state is then polled up to 10 times at 100 ms, about one second.
     ''' </summary>
-    Public Sub ProcessFork(ByVal Fork As Boolean, ByVal Dvn As String, ByVal ExeName As String _
+    Public Sub ProcessFork(ByVal Fork As Boolean, ByVal ExePath As String, ByVal ExeName As String _
         )
         Dim ProcessID As Integer
         Dim RC As Boolean
@@ -635,7 +635,7 @@ Module pdmWatcher
 
         If Fork Then
             'start
-            Dim P As Process = Process.Start(Dvn)
+            Dim P As Process = Process.Start(ExePath)
         Else
             'stop
             On Error GoTo ExitError
@@ -666,10 +666,10 @@ ExitError:
         Dim LogSize As Integer
         Dim FieldCount As Integer
 
-        Dim Dvn As String
+        Dim TempPath As String
         ' The temp file always sits in the common folder, even when the file being pruned is the
         ' VirtualStore copy.
-        Dvn = WatcherData.TargetDirectoryX + "\Temp_File1_" + DataArea.UserName
+        TempPath = WatcherData.TargetDirectoryX + "\Temp_File1_" + DataArea.UserName
 
         Dim filenow As Date
         Dim RangeChkFlag As Boolean
@@ -679,8 +679,8 @@ ExitError:
         ' A leftover temp file is removed first because it is opened for Append below and old
         ' lines would otherwise be kept.
         Try
-            If System.IO.File.Exists(Dvn) Then
-                System.IO.File.Delete(Dvn)
+            If System.IO.File.Exists(TempPath) Then
+                System.IO.File.Delete(TempPath)
             End If
         Catch ex As Exception
         End Try
@@ -689,7 +689,7 @@ ExitError:
             FileNum = FreeFile()
             FileOpen(FileNum, FilePath, OpenMode.Input)
             TempFile2Write = FreeFile()
-            FileOpen(TempFile2Write, Dvn, OpenMode.Append)
+            FileOpen(TempFile2Write, TempPath, OpenMode.Append)
             CloseFlg = False
             Do Until EOF(FileNum)
                 LogSize = 19
@@ -781,7 +781,7 @@ ExitError:
             FileClose(FileNum)
             CloseFlg = True
             ' The temp file takes the log's place in one step, so a failure leaves the log whole.
-            System.IO.File.Replace(Dvn, FilePath, Nothing)
+            System.IO.File.Replace(TempPath, FilePath, Nothing)
 
         Catch ex As Exception
             If CloseFlg = False Then
