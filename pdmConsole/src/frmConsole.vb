@@ -181,7 +181,7 @@ Partial Public Class frmConsole
         Select Case DispDataS
             Case 0
                 Exit Sub
-            Case 1
+            Case IchiranDisp
                 DataGrid = dgvIchiran
                 J = DispCountI
                 ' Grid rows are 0-based, hence I - 1. The count J must not exceed the grid's row
@@ -202,7 +202,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 2
+            Case UserIchiranDisp
                 DataGrid = dgvUser
                 J = DispCountU
                 For I = 1 To J Step 1
@@ -216,7 +216,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 3
+            Case MachineIchiranDisp
                 DataGrid = dgvMachine
                 J = DispCountM
                 For I = 1 To J Step 1
@@ -230,7 +230,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 4
+            Case Fdisp
                 DataGrid = dgvFile
                 J = DispCountF
                 For I = 1 To J Step 1
@@ -244,7 +244,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 5
+            Case Odisp
                 DataGrid = dgvOther
                 J = DispCountO
                 For I = 1 To J Step 1
@@ -269,21 +269,21 @@ Partial Public Class frmConsole
 
         S = ""
         Select Case DispDataS
-            Case 1
+            Case IchiranDisp
                 S = "印刷一覧" & ControlChars.CrLf & ControlChars.CrLf
                 S = S & "　　" & "集計期間："
-            Case 2
+            Case UserIchiranDisp
                 S = "ユーザ別印刷一覧" & ControlChars.CrLf & ControlChars.CrLf
                 S = S & "　" & lblUserAssign.Text & ControlChars.CrLf
                 S = S & "　　" & "集計期間："
-            Case 3
+            Case MachineIchiranDisp
                 S = "マシン別印刷一覧" & ControlChars.CrLf & ControlChars.CrLf
                 S = S & "　" & lblMachineAssign.Text & ControlChars.CrLf
                 S = S & "　　" & "集計期間："
-            Case 4
+            Case Fdisp
                 S = "ファイル名指定" & ControlChars.CrLf & ControlChars.CrLf
                 S = S & "　　" & "集計期間："
-            Case 5
+            Case Odisp
                 S = "その他" & ControlChars.CrLf & ControlChars.CrLf
                 S = S & "　　" & "集計期間："
         End Select
@@ -511,7 +511,7 @@ Partial Public Class frmConsole
         Select Case DispDataS
             Case 0
                 Exit Sub
-            Case 1
+            Case IchiranDisp
                 DataGrid = dgvIchiran
                 J = DispCountI
                 For I = 1 To J Step 1
@@ -525,7 +525,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 2
+            Case UserIchiranDisp
                 DataGrid = dgvUser
                 J = DispCountU
                 For I = 1 To J Step 1
@@ -539,7 +539,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 3
+            Case MachineIchiranDisp
                 DataGrid = dgvMachine
                 J = DispCountM
                 For I = 1 To J Step 1
@@ -553,7 +553,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 4
+            Case Fdisp
                 DataGrid = dgvFile
                 J = DispCountF
                 For I = 1 To J Step 1
@@ -567,7 +567,7 @@ Partial Public Class frmConsole
                     If I <> J Then PrintData = PrintData & ControlChars.CrLf
                 Next
                 DataGrid = Nothing
-            Case 5
+            Case Odisp
                 DataGrid = dgvOther
                 J = DispCountO
                 For I = 1 To J Step 1

@@ -90,7 +90,7 @@ Module pdmSub3
         Dim ArrayCnt As Integer = StrArray.Length
         ' Only the first 19 tab-separated values are used; with fewer values the remaining CmdData
         ' entries stay "".
-        If ArrayCnt > 19 Then ArrayCnt = 19
+        If ArrayCnt > CmdCnt Then ArrayCnt = CmdCnt
         For cte = 1 To ArrayCnt
             CmdData(cte) = StrArray(cte - 1)
         Next
@@ -129,9 +129,9 @@ Module pdmSub3
         LogFmt.SideOfPaper = CmdData(19)
 
         Dim WriteBuff As String = ""
-        For cte = 1 To 19
+        For cte = 1 To CmdCnt
             WriteBuff = WriteBuff & CmdData(cte)
-            If Not (cte = 19) Then
+            If Not (cte = CmdCnt) Then
                 WriteBuff = WriteBuff & vbTab
             End If
         Next

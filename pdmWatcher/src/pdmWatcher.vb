@@ -77,7 +77,7 @@ Module pdmWatcher
         WatcherData.CopyFilePathV = ""
 
         ' On major version 6 and later, the VirtualStore copy of the log is watched as well.
-        If WatcherData.OSVersion >= 6 Then
+        If WatcherData.OSVersion >= WatcherData.Above6 Then
             WatcherData.TargetDirectoryV = "C:\Users\" + DataArea.UserName + "\AppData\Local\VirtualStore" _
                 + "\ProgramData\PrintDocumentMonitor\Client"
             WatcherData.TargetFilePathV = WatcherData.TargetDirectoryV + "\PrintData_" + DataArea.UserName + ".dp1"
@@ -233,7 +233,7 @@ Module pdmWatcher
             FileContentsCheck()
         End If
         ' The VirtualStore file repeats the same steps under the V registry names.
-        If WatcherData.OSVersion >= 6 Then
+        If WatcherData.OSVersion >= WatcherData.Above6 Then
             DataArea.TargetFilePath = WatcherData.TargetFilePathV
             DataArea.TargetFileName = WatcherData.TargetFileNameV
             DataArea.CopyFilePath = WatcherData.CopyFilePathV
