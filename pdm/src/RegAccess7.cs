@@ -25,7 +25,6 @@ namespace pdm
         private static string GetIni(string ApName, string KeyName, string Defaults, string Filename)
         {
             string Rslt = "";
-            int rc;
 
             //
             // エラーが発生したら、規定値として空文字を返すようにする
@@ -33,7 +32,7 @@ namespace pdm
             try
             {
                 var returnedString = Strings.Space(255);
-                rc = GetPrivateProfileString(ref ApName, ref KeyName, ref Defaults, ref returnedString, Strings.Len(returnedString), ref Filename);
+                GetPrivateProfileString(ref ApName, ref KeyName, ref Defaults, ref returnedString, Strings.Len(returnedString), ref Filename);
                 Rslt = Strings.Left(returnedString, Strings.InStr(returnedString, "\0") - 1);
             }
             catch
@@ -78,7 +77,7 @@ namespace pdm
             //
             // ファイル存在確認
             //
-            if (!(File.Exists((RegPath))))
+            if (!File.Exists(RegPath))
             {
                 return Rslt;
             }
@@ -114,9 +113,8 @@ namespace pdm
 
         public static bool SetReg(ref string key, ref string nm, ref string data)
         {
-            bool Rslt;                                      // 戻り値(書込み処理結果)
+            bool Rslt = false;                              // 戻り値(書込み処理結果)
             string RegPath;                                 // レジストリのパス
-            bool wrslt = false;
 
             //
             // ファイル名作成
@@ -150,8 +148,7 @@ namespace pdm
             //
             // 書込み
             //
-            PutIni(ReText, nm, data, RegPath, ref wrslt);
-            Rslt = wrslt;
+            PutIni(ReText, nm, data, RegPath, ref Rslt);
 
             return Rslt;
         }
@@ -190,12 +187,10 @@ namespace pdm
         {
             RegistryKey rk;
             rk = Registry.CurrentUser.CreateSubKey(key);
-            rk.SetValue(nm, data) ;
-
-            bool Rslt = true;
+            rk.SetValue(nm, data);
             rk.Close();
 
-            return Rslt;
+            return true;
         }
 
         public static bool DeleteReg(ref string key, ref string nm)

@@ -224,7 +224,7 @@ namespace pdm
             if (log.Length < 19)                                                  // バージョンアップ時のデータ後方互換性 対応
             {
                 int oldLength = log.Length;
-                log = (string[])Microsoft.VisualBasic.CompilerServices.Utils.CopyArray((Array)log, new string[19]);
+                log = (string[])Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(log, new string[19]);
                 for (int j = oldLength; j <= 18; j++)
                 {
                     log[j] = "";
@@ -316,12 +316,9 @@ namespace pdm
                 return;
             }
 
-            string UserName = LogFmt.UserName;
-            string MachineName = LogFmt.MachineName;
-            string PrinterName = LogFmt.PrinterName;
-            if (String.Compare(UserName, "", false) != 0)
+            if (String.Compare(LogFmt.UserName, "", false) != 0)
             {
-                checkString = "UserName = '" + UserName + "'";
+                checkString = "UserName = '" + LogFmt.UserName + "'";
                 if (!(DBFunctionPdmR.RecordCountGet(ref DBcon, ref DBcmd, ref DBreader, ServerData.DBName, "UserInfo", checkString, ref recCnt, "604")))
                 {
                     MultiDBFunction.DBClose1(ref DBcon, "605", ref i);
@@ -340,9 +337,9 @@ namespace pdm
                 }
             }
 
-            if (String.Compare(MachineName, "", false) != 0)
+            if (String.Compare(LogFmt.MachineName, "", false) != 0)
             {
-                checkString = "MachineName = '" + MachineName + "'";
+                checkString = "MachineName = '" + LogFmt.MachineName + "'";
                 if (!DBFunctionPdmR.RecordCountGet(ref DBcon, ref DBcmd, ref DBreader, ServerData.DBName, "MachineInfo", checkString, ref recCnt, "608"))
                 {
                     MultiDBFunction.DBClose1(ref DBcon, "609", ref i);
@@ -361,9 +358,9 @@ namespace pdm
                 }
             }
 
-            if (String.Compare(PrinterName, "", false) != 0)
+            if (String.Compare(LogFmt.PrinterName, "", false) != 0)
             {
-                checkString = "PrinterName = '" + PrinterName + "'";
+                checkString = "PrinterName = '" + LogFmt.PrinterName + "'";
                 if (!(DBFunctionPdmR.RecordCountGet(ref DBcon, ref DBcmd, ref DBreader, ServerData.DBName, "PrinterInfo", checkString, ref recCnt, "634")))
                 {
                     MultiDBFunction.DBClose1(ref DBcon, "635", ref i);

@@ -96,7 +96,7 @@ StartPoint: ' ----------------------------------------   Loop Point
                 DSLoopCnt = 0
                 WkNow = Now
 
-                LogDSFmt.JobId = CStr(0)
+                LogDSFmt.JobId = "0"
                 LogDSFmt.wYear = Format(WkNow.Year, "0000")
                 LogDSFmt.wMonth = Format(WkNow.Month, "00")
                 LogDSFmt.wDay = Format(WkNow.Day, "00")
@@ -108,13 +108,13 @@ StartPoint: ' ----------------------------------------   Loop Point
                 LogDSFmt.MachineName = MachineName
                 LogDSFmt.UserName = UserName
                 LogDSFmt.DocumentName = ""
-                LogDSFmt.TotalPage = CStr(0)
-                LogDSFmt.PagePrinted = CStr(0)
-                LogDSFmt.Copies = CStr(0)
-                LogDSFmt.DocumentBytes = CStr(0)
-                LogDSFmt.TotalBytes = CStr(0)
-                LogDSFmt.SheetOfPaper = CStr(0)
-                LogDSFmt.SideOfPaper = CStr(30)
+                LogDSFmt.TotalPage = "0"
+                LogDSFmt.PagePrinted = "0"
+                LogDSFmt.Copies = "0"
+                LogDSFmt.DocumentBytes = "0"
+                LogDSFmt.TotalBytes = "0"
+                LogDSFmt.SheetOfPaper = "0"
+                LogDSFmt.SideOfPaper = "30"
 
             End If
         End If
@@ -149,7 +149,7 @@ StartPoint: ' ----------------------------------------   Loop Point
 
                 ' Field order follows LogFmt_STR. JobId is always written as 0, and the double
                 ' tabs leave PrinterName and DocumentName empty.
-                ClientParam = CStr(0) & vbTab _
+                ClientParam = "0" & vbTab _
                            & LogData.wYear & vbTab _
                            & LogData.wMonth & vbTab _
                            & LogData.wDay & vbTab _

@@ -66,7 +66,7 @@ Public Class frmWatcher
         '終了の記録
         DataArea.WkNow = Now
         Dim LogEnd As DataArea.LogFmt_STR
-        LogEnd.JobId = CStr(0)
+        LogEnd.JobId = "0"
         LogEnd.wYear = Format(DataArea.WkNow.Year, "0000")
         LogEnd.wMonth = Format(DataArea.WkNow.Month, "00")
         LogEnd.wDay = Format(DataArea.WkNow.Day, "00")
@@ -78,13 +78,13 @@ Public Class frmWatcher
         LogEnd.MachineName = DataArea.MachineName
         LogEnd.UserName = DataArea.UserName
         LogEnd.DocumentName = ""
-        LogEnd.TotalPage = CStr(0)
-        LogEnd.PagePrinted = CStr(0)
-        LogEnd.Copies = CStr(0)
-        LogEnd.DocumentBytes = CStr(0)
-        LogEnd.TotalBytes = CStr(0)
-        LogEnd.SheetOfPaper = CStr(0)
-        LogEnd.SideOfPaper = CStr(60)
+        LogEnd.TotalPage = "0"
+        LogEnd.PagePrinted = "0"
+        LogEnd.Copies = "0"
+        LogEnd.DocumentBytes = "0"
+        LogEnd.TotalBytes = "0"
+        LogEnd.SheetOfPaper = "0"
+        LogEnd.SideOfPaper = "60"
         InspectLog(LogEnd)
 
         RegAccess7.SetReg(DataArea.RegKey, DataArea.EndRequest, "0")

@@ -808,7 +808,7 @@ ExitError:
         End If
 
         Dim enc As System.Text.Encoding = Encoding.GetEncoding("Shift-JIS")
-        bData = CType(Array.CreateInstance(GetType(Byte), Length), Byte())
+        ReDim bData(Length - 1)
         Array.Copy(enc.GetBytes(str), Start - 1, bData, 0, Length)
         Dim strKekka As String = enc.GetString(bData)
 
