@@ -1,7 +1,3 @@
-''' <summary>
-''' Module members are shared for the whole process and need no module name, so any file can read or
-''' change these values.
-''' </summary>
 Module DataArea
 
 #Region "付帯情報"
@@ -18,10 +14,6 @@ Module DataArea
     Public Const RegBaseSeqNoV As String = "BaseSeqNoV" '起動時のシーケンスNO確認用
     Public Const RegUrgency As String = "Urgency"       '緊急モードの設定
     Public Const RegClientParam As String = "ClientParameter" 'クライアントパラメータ
-    ''' <summary>
-    ''' String fields hold Nothing until code assigns them, and Boolean and Integer fields below
-    ''' start as False and 0.
-    ''' </summary>
     Public RegWk As String                              'レジストリ引渡し
     Public RegPath As String                            '監視するパスの先頭部分格納
     Public RegPathV As String                           '監視するパス（確認用）
@@ -94,10 +86,6 @@ Module DataArea
     Public Sub1Path As String           '引き渡す前のPath
     Public Sub2Path As String           '引き渡し後のPath
 
-    ''' <summary>
-    ''' Members declared with Dim in a Structure are Public. Every field is a String, so counts and
-    ''' sizes are kept as text.
-    ''' </summary>
     Public Structure LogFmt_STR         'ログファイル出力フォーマット
         '-------------------------------------------
         '[ログファイル出力日時]
@@ -115,15 +103,8 @@ Module DataArea
         Dim MachineName As String           '&H0011&06 端末名
         Dim UserName As String              '&H0011&07 ログインユーザー名
         Dim DocumentName As String          '&H0011&08 文書名
-        ''' <summary>
-        ''' Fourteen digits exceed Integer, whose maximum is 2,147,483,647 with ten digits, so
-        ''' arithmetic on these needs Long or Decimal.
-        ''' </summary>
         Dim TotalPage As String             '&H0011&09 総ページ数(最大14桁)
         Dim PagePrinted As String           '&H0011&0A 印刷ページ数(最大14桁)
-        ''' <summary>
-        ''' Five digits allow at most 99999 copies.
-        ''' </summary>
         Dim Copies As String                '&H0011&0B 部数(最大5桁)
         Dim DocumentBytes As String         '&H0011&0C 文書サイズ(バイト)(最大14桁)*0001
         Dim TotalBytes As String            '&H0011&0D 総サイズ(バイト)(最大14桁)*0002
@@ -133,10 +114,6 @@ Module DataArea
 
     'ログファイル出力用
     Public LogFmt As LogFmt_STR
-    ''' <summary>
-    ''' This array is Nothing until sized with ReDim or assigned, and indexing it before then
-    ''' throws.
-    ''' </summary>
     Public LogWk() As String
 
     'ドライブセンサー読込用

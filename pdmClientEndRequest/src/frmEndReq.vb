@@ -26,8 +26,6 @@ Public Class frmEndReq
         'アプリケーション起動パス
         ApPath = Application.StartupPath
 
-        ' Division yields a Double that is rounded to Integer on assignment, e.g. (409 - 229) / 2
-        ' = 90.
         Label1.Left = (Me.Width - Label1.Width) / 2
 
         'pdmWatcherを監視

@@ -53,10 +53,6 @@ Module DataArea
     Public BaseDate As Integer
     Public BaseTime As Integer
     Public BaseSeqNo As Integer
-    ''' <summary>
-    ''' New DateTime gives DateTime.MinValue until a real time is assigned; WkNow starts the same
-    ''' way.
-    ''' </summary>
     Public BaseNow As New DateTime
     Public CurrentDate As Integer
     Public CurrentTime As Integer
@@ -106,9 +102,6 @@ Module DataArea
     End Structure
 
     Public LogFmt As LogFmt_STR
-    ''' <summary>
-    ''' Nothing until it is assigned or sized.
-    ''' </summary>
     Public LogWk() As String
     Public LogDSFmt As LogFmt_STR
     Public LogDSSFmt As LogFmt_STR

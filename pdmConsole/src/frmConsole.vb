@@ -87,8 +87,6 @@ Partial Public Class frmConsole
         ' フォーカス変更時にフラグＯＦＦ
 
         frmUserAssign.ShowDialog()
-        ' After ShowDialog the form is only hidden. Close disposes it, so the next use of the
-        ' default instance builds a fresh form.
         frmUserAssign.Close()
 
         ' The label shows the first entry of the chosen table. When that table is empty, or for

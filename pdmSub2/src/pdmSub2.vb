@@ -118,7 +118,6 @@ StartPoint: ' ----------------------------------------   Loop Point
 
             End If
         End If
-        ' EndIntvl is in seconds, so 3 gives 3000 ms.
         Threading.Thread.Sleep(EndIntvl * 1000) 'Seconds
         GoTo StartPoint
     End Sub
