@@ -44,19 +44,11 @@ Module pdmWatcher
 
         DataArea.ApPath = Application.StartupPath
 
-        Dim Wk_RegPath As String
-        Dim Wk_Name As String
-        Dim Wk_Name2 As String
-
-        Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-        Wk_Name = "EndRequest"
         ' EndRequest is created as "0" when absent, so later checks for "1" read a defined value.
-        DataArea.RegWk = RegAccess7.GetReg(Wk_RegPath, Wk_Name)
+        DataArea.RegWk = RegAccess7.GetReg(DataArea.RegKey, DataArea.EndRequest)
         If DataArea.RegWk = "" Then
             DataArea.RegWk = "0"
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name = "EndRequest"
-            RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegKey, DataArea.EndRequest, DataArea.RegWk)
         End If
 
         DataArea.UserName = Environment.UserName
@@ -90,9 +82,7 @@ Module pdmWatcher
         DataArea.Urgency = ""
         DataArea.UrgencyV = ""
         Try
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name2 = "Urgency"
-            DataArea.Urgency = RegAccess7.GetReg(Wk_RegPath, Wk_Name2)
+            DataArea.Urgency = RegAccess7.GetReg(DataArea.RegKey, DataArea.RegUrgency)
             DataArea.UrgencyV = DataArea.Urgency
         Catch ex As Exception
         End Try
@@ -100,10 +90,7 @@ Module pdmWatcher
         ' When Urgency is set, it is cleared and this start skips the ten-day pruning. Otherwise
         ' both log files are pruned before any record is sent.
         If DataArea.Urgency = "Urgency" Then
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name2 = "Urgency"
-            Wk_Name = ""
-            RegAccess7.SetReg(Wk_RegPath, Wk_Name2, Wk_Name)
+            RegAccess7.SetReg(DataArea.RegKey, DataArea.RegUrgency, "")
         Else
             If WatcherData.TargetFilePathX <> "" Then
                 If System.IO.File.Exists(WatcherData.TargetFilePathX) Then
@@ -122,11 +109,10 @@ Module pdmWatcher
         'BaseDate
         DataArea.RegPath = "Software\PrintDocumentMonitor\Client\" + DataArea.UserName
         DataArea.RegPathV = "Software\PrintDocumentMonitor\Client\" + DataArea.UserName
-        Wk_Name = "BaseDate"
         ' The base is seeded only when BaseDate is missing. Time becomes hhmmss, so 9:05:07 gives
         ' 90507, stored as "090507". The sequence number starts at 0 here, while GetBaseTime seeds
         ' missing values with the current milliseconds.
-        DataArea.RegWk = RegAccess7.GetReg(DataArea.RegPath, Wk_Name)
+        DataArea.RegWk = RegAccess7.GetReg(DataArea.RegPath, DataArea.RegBaseDate)
         If DataArea.RegWk = "" Then
             DataArea.BaseNow = Now()
             DataArea.BaseDate = _
@@ -137,24 +123,18 @@ Module pdmWatcher
 
             DataArea.RegWk = _
                 Format(DataArea.BaseDate, "00000000")
-            Wk_Name = "BaseDate"
-            RegAccess7.SetReg(DataArea.RegPath, Wk_Name, DataArea.RegWk)
-            Wk_Name = "BaseDateV"
-            RegAccess7.SetReg(DataArea.RegPathV, Wk_Name, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPath, DataArea.RegBaseDate, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPathV, DataArea.RegBaseDateV, DataArea.RegWk)
 
             DataArea.RegWk = _
                 Format(DataArea.BaseTime, "000000")
-            Wk_Name = "BaseTime"
-            RegAccess7.SetReg(DataArea.RegPath, Wk_Name, DataArea.RegWk)
-            Wk_Name = "BaseTimeV"
-            RegAccess7.SetReg(DataArea.RegPathV, Wk_Name, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPath, DataArea.RegBaseTime, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPathV, DataArea.RegBaseTimeV, DataArea.RegWk)
 
             DataArea.RegWk = _
                 Format(DataArea.BaseSeqNo, "000")
-            Wk_Name = "BaseSeqNo"
-            RegAccess7.SetReg(DataArea.RegPath, Wk_Name, DataArea.RegWk)
-            Wk_Name = "BaseSeqNoV"
-            RegAccess7.SetReg(DataArea.RegPathV, Wk_Name, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPath, DataArea.RegBaseSeqNo, DataArea.RegWk)
+            RegAccess7.SetReg(DataArea.RegPathV, DataArea.RegBaseSeqNoV, DataArea.RegWk)
         End If
 
         'アプリケーション設定
@@ -189,17 +169,13 @@ Module pdmWatcher
         DataArea.TargetFileName = WatcherData.TargetFileNameX
         DataArea.CopyFilePath = WatcherData.CopyFilePathX
         DataArea.TargetDirectory = WatcherData.TargetDirectoryX
-        Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-        Wk_Name = "LastLogoffTarget"
-        DataArea.LastLogoffTarget = RegAccess7.GetReg(Wk_RegPath, Wk_Name)
+        DataArea.LastLogoffTarget = RegAccess7.GetReg(DataArea.RegKey, DataArea.RegLastLogoffTarget)
         ' When the saved target differs from the current user's file, the previous file is checked
         ' first against the previous registry path. RegPath and TargetFilePath are swapped in and
         ' then restored, because FileContentsCheck reads only these shared fields.
         If DataArea.LastLogoffTarget <> "" Then
             If DataArea.TargetFilePath <> DataArea.LastLogoffTarget Then
-                Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-                Wk_Name = "LastRegPath"
-                DataArea.LastRegPath = RegAccess7.GetReg(Wk_RegPath, Wk_Name)
+                DataArea.LastRegPath = RegAccess7.GetReg(DataArea.RegKey, DataArea.RegLastRegPath)
                 If DataArea.LastRegPath <> "" Then
                     Dim Wk_RegPath2 As String
                     Dim Wk_Target2 As String
@@ -222,12 +198,8 @@ Module pdmWatcher
         End If
         ' The current file and registry path are recorded only after any previous target is
         ' handled, so the next start sees this session as the last one.
-        Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-        Wk_Name = "LastLogoffTarget"
-        RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.TargetFilePath)
-        Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-        Wk_Name = "LastRegPath"
-        RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.RegPath)
+        RegAccess7.SetReg(DataArea.RegKey, DataArea.RegLastLogoffTarget, DataArea.TargetFilePath)
+        RegAccess7.SetReg(DataArea.RegKey, DataArea.RegLastRegPath, DataArea.RegPath)
         If System.IO.File.Exists(DataArea.TargetFilePath) Then
             'コンテンツのチェック
             FileContentsCheck()
@@ -238,14 +210,10 @@ Module pdmWatcher
             DataArea.TargetFileName = WatcherData.TargetFileNameV
             DataArea.CopyFilePath = WatcherData.CopyFilePathV
             DataArea.TargetDirectory = WatcherData.TargetDirectoryV
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name = "LastLogoffTargetV"
-            DataArea.LastLogoffTarget = RegAccess7.GetReg(Wk_RegPath, Wk_Name)
+            DataArea.LastLogoffTarget = RegAccess7.GetReg(DataArea.RegKey, DataArea.RegLastLogoffTargetV)
             If DataArea.LastLogoffTarget <> "" Then
                 If DataArea.TargetFilePath <> DataArea.LastLogoffTarget Then
-                    Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-                    Wk_Name = "LastRegPathV"
-                    DataArea.LastRegPath = RegAccess7.GetReg(Wk_RegPath, Wk_Name)
+                    DataArea.LastRegPath = RegAccess7.GetReg(DataArea.RegKey, DataArea.RegLastRegPathV)
                     If DataArea.LastRegPath <> "" Then
                         Dim Wk_RegPath2 As String
                         Dim Wk_Target2 As String
@@ -266,12 +234,8 @@ Module pdmWatcher
                     End If
                 End If
             End If
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name = "LastLogoffTargetV"
-            RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.TargetFilePath)
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name = "LastRegPathV"
-            RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.RegPathV)
+            RegAccess7.SetReg(DataArea.RegKey, DataArea.RegLastLogoffTargetV, DataArea.TargetFilePath)
+            RegAccess7.SetReg(DataArea.RegKey, DataArea.RegLastRegPathV, DataArea.RegPathV)
             If System.IO.File.Exists(DataArea.TargetFilePath) Then
                 'コンテンツのチェック
                 FileContentsCheck()
@@ -311,16 +275,12 @@ Module pdmWatcher
 
         ' ProceedFlag stays True only while this check runs.
         DataArea.ProceedFlag = True
-        Dim Wk_RegPath As String
-        Dim Wk_Name As String
 
         ' The pass is skipped when EndFlag is set or the EndRequest registry value is "1".
         If DataArea.EndFlag Then
             DataArea.ProceedFlag = False
         Else
-            Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-            Wk_Name = "EndRequest"
-            If RegAccess7.GetReg(Wk_RegPath, Wk_Name) = "1" Then
+            If RegAccess7.GetReg(DataArea.RegKey, DataArea.EndRequest) = "1" Then
                 DataArea.ProceedFlag = False
             End If
         End If
@@ -465,13 +425,11 @@ Module pdmWatcher
                                     + vbTab + DataArea.LogFmt.TotalBytes _
                                     + vbTab + DataArea.LogFmt.SheetOfPaper _
                                     + vbTab + DataArea.LogFmt.SideOfPaper
-                                Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-                                Wk_Name = "ClientParameter"
                                 ' The record reaches pdmSub3 only through this single registry
                                 ' value, so each launch is awaited before the next record
                                 ' overwrites it; a file with many new records blocks here once per
                                 ' record.
-                                RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.ClientParam)
+                                RegAccess7.SetReg(DataArea.RegKey, DataArea.RegClientParam, DataArea.ClientParam)
                                 DataArea.ExeString = DataArea.ApPath + "\pdmSub3.exe"
                                 Dim pdmSP As Diagnostics.Process
                                 pdmSP = Process.Start(DataArea.ExeString)
@@ -541,15 +499,11 @@ Module pdmWatcher
         DataArea.ProceedFlag = True
         Dim ExeString As String
         Dim ExeResult As Boolean
-        Dim Wk_RegPath As String
-        Dim Wk_Name As String
         If LogData.SideOfPaper <> "60" Then
             If DataArea.EndFlag Then
                 DataArea.ProceedFlag = False
             Else
-                Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-                Wk_Name = "EndRequest"
-                If RegAccess7.GetReg(Wk_RegPath, Wk_Name) = "1" Then
+                If RegAccess7.GetReg(DataArea.RegKey, DataArea.EndRequest) = "1" Then
                     DataArea.ProceedFlag = False
                 End If
             End If
@@ -583,9 +537,7 @@ Module pdmWatcher
                     + vbTab + LogData.TotalBytes _
                     + vbTab + LogData.SheetOfPaper _
                     + vbTab + LogData.SideOfPaper
-                Wk_RegPath = "Software\PrintDocumentMonitor\Client"
-                Wk_Name = "ClientParameter"
-                RegAccess7.SetReg(Wk_RegPath, Wk_Name, DataArea.ClientParam)
+                RegAccess7.SetReg(DataArea.RegKey, DataArea.RegClientParam, DataArea.ClientParam)
                 DataArea.ExeString = DataArea.ApPath + "\pdmSub3.exe"
                 Dim pdmSP As Diagnostics.Process
                 pdmSP = Process.Start(DataArea.ExeString)
