@@ -97,10 +97,8 @@ Module pdmSub3
 
         ' The parameter is removed once copied, so a later run that finds no ClientParameter
         ' records a line of empty fields instead of repeating this job.
-        If 1 = 1 Then
-            'レジストからパラメータを削除（メモリー２４００出力抑止対策
-            DeleteReg("Software\PrintDocumentMonitor\Client", "ClientParameter")
-        End If
+        'レジストからパラメータを削除（メモリー２４００出力抑止対策
+        DeleteReg("Software\PrintDocumentMonitor\Client", "ClientParameter")
 
         'ログフォーマットにコピー
         LogFmt.JobId = CmdData(1)
