@@ -1,6 +1,6 @@
 Imports System.Data.OleDb
 
-Module pdmOldDataCleanUP
+Module pdmOldDataCleanUp
     Private cnX As New OleDb.OleDbConnection
     Private cmdX As OleDbCommand
     Private drX As OleDbDataReader
