@@ -11,7 +11,7 @@ namespace pdm
 {
     internal static class RegAccess7
     {
-        const string ReText = "REG";
+        const string RegSection = "REG";
 
         [DllImport("KERNEL32.DLL", SetLastError = true, CharSet = CharSet.Ansi, ExactSpelling = true, EntryPoint = "WritePrivateProfileStringA")]
         public static extern int WritePrivateProfileString([MarshalAs(UnmanagedType.VBByRefStr)] ref string lpAppName, [MarshalAs(UnmanagedType.VBByRefStr)] ref string lpKeyName, [MarshalAs(UnmanagedType.VBByRefStr)] ref string lpString, [MarshalAs(UnmanagedType.VBByRefStr)] ref string lpFileName);
@@ -85,7 +85,7 @@ namespace pdm
             //
             // 読込
             //
-            Rslt = GetIni(ReText, nm, "", RegPath);
+            Rslt = GetIni(RegSection, nm, "", RegPath);
 
             return Rslt;
         }
@@ -148,7 +148,7 @@ namespace pdm
             //
             // 書込み
             //
-            PutIni(ReText, nm, data, RegPath, ref Rslt);
+            PutIni(RegSection, nm, data, RegPath, ref Rslt);
 
             return Rslt;
         }
