@@ -95,13 +95,13 @@ namespace pdm
             RegistryKey rk = Registry.CurrentUser.OpenSubKey(key, false);
 
             string Rslt = "";
-            if ((rk == null))
+            if (rk == null)
             {
                 return Rslt;
             }else
             {
                 string ret = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(rk.GetValue(nm));
-                if ((Operators.CompareString(ret, null, false)!= 0))
+                if (Operators.CompareString(ret, null, false)!= 0)
                 {
                     Rslt = ret;
                 }
@@ -197,7 +197,7 @@ namespace pdm
         {
             bool Rslt = true;
 
-            if ((Operators.CompareString(GetReg(ref key, ref nm), "", false)== 0))
+            if (Operators.CompareString(GetReg(ref key, ref nm), "", false)== 0)
             {
             }else
             {

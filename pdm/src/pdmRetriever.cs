@@ -75,7 +75,7 @@ namespace pdm
             {
                 key = "Software\\PrintDocumentMonitor\\Server";
                 nm = "EndRequest";
-                if ((String.Compare(RegAccess7.GetReg(ref key, ref nm), "1", false) == 0))
+                if (String.Compare(RegAccess7.GetReg(ref key, ref nm), "1", false) == 0)
                 {
                     RetrieverData.EndFlag = true;
 
@@ -97,7 +97,7 @@ namespace pdm
                         if (endReady & String.Compare(RegAccess7.GetReg(ref key, ref nm), "1", false) != 0)
                         {
                             exeName = "pdmOldDataCleanUp.exe";
-                            if ((pdmRetriever.ProcessAliveCheck(ref exeName, Strings.Len("pdmOldDataCleanUp.exe"), ref ProcessID)))
+                            if (pdmRetriever.ProcessAliveCheck(ref exeName, Strings.Len("pdmOldDataCleanUp.exe"), ref ProcessID))
                             {
                                 // Kill
                                 var p = Process.GetProcessById(ProcessID);
@@ -170,7 +170,7 @@ namespace pdm
                     //データの一部を受信する
                     int resSize = ns.Read(resBytes, 0, resBytes.Length);
                     //Readが0を返した時はクライアントが切断したと判断
-                    if ((resSize == 0))
+                    if (resSize == 0)
                     {
                         Disconnected = true;
                         break;
@@ -259,19 +259,19 @@ namespace pdm
                 LogFmt.UserName = pdmRetriever.MidB(LogFmt.UserName, 1, 32);
             }
             LogFmt.UserName = LogFmt.UserName.Replace("'", "''");
-            if ((pdmRetriever.LenB(LogFmt.MachineName) > 32))
+            if (pdmRetriever.LenB(LogFmt.MachineName) > 32)
             {
                 LogFmt.MachineName = pdmRetriever.MidB(LogFmt.MachineName, 1, 32);
             }
             LogFmt.MachineName = LogFmt.MachineName.Replace("'", "''");
 
-            if ((pdmRetriever.LenB(LogFmt.PrinterName) > 64))
+            if (pdmRetriever.LenB(LogFmt.PrinterName) > 64)
             {
                 LogFmt.PrinterName = pdmRetriever.MidB(LogFmt.PrinterName, 1, 64);
             }
             LogFmt.PrinterName = LogFmt.PrinterName.Replace("'", "''");
 
-            if ((pdmRetriever.LenB(LogFmt.DocumentName) > 255))
+            if (pdmRetriever.LenB(LogFmt.DocumentName) > 255)
             {
                 LogFmt.DocumentName = pdmRetriever.MidB(LogFmt.DocumentName, 1, 255);
             }
@@ -304,7 +304,7 @@ namespace pdm
                 return;
             }
 
-            if ((recCnt > 0))
+            if (recCnt > 0)
             {
                 MultiDBFunction.DBClose1(ref DBcon, "6031", ref i);
                 Rcode = "OK";
@@ -324,7 +324,7 @@ namespace pdm
                     MultiDBFunction.DBClose1(ref DBcon, "605", ref i);
                     return;
                 }
-                if ((recCnt == 0))
+                if (recCnt == 0)
                 {
                     SQLString = "";
                     SQLValues = "";
@@ -345,7 +345,7 @@ namespace pdm
                     MultiDBFunction.DBClose1(ref DBcon, "609", ref i);
                     return;
                 }
-                if ((recCnt == 0))
+                if (recCnt == 0)
                 {
                     SQLString = "";
                     SQLValues = "";
@@ -366,7 +366,7 @@ namespace pdm
                     MultiDBFunction.DBClose1(ref DBcon, "635", ref i);
                     return;
                 }
-                if ((recCnt == 0))
+                if (recCnt == 0)
                 {
                     SQLString = "";
                     SQLValues = "";
